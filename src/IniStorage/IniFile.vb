@@ -94,7 +94,7 @@ Friend Class IniFile
     <MethodImpl(MethodImplOptions.NoInlining)>
     Public Shared Function GetCallingDirectory(Optional appendSuffix As Boolean = False) As String
         Dim directory As String = Path.GetDirectoryName(Assembly.GetCallingAssembly.Location)
-        If appendSuffix Then directory &= YIE07VxWPcLMYCAmrS.StringDecoder.tyodD4LLB8(0)
+        If appendSuffix Then directory &= StringDecoder.GetString(0)
         Return directory
     End Function
 End Class

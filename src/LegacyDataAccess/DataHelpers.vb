@@ -83,7 +83,7 @@ Module DataHelpers
                         x = "'" & Format(CDate(o), "yyyy-MM-dd") & "'"
                 End Select
 
-            Case "Int32"
+            Case "Integer"
 
 
                 Select Case TipoBanco
