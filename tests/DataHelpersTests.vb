@@ -2,9 +2,11 @@ Imports LegacyDataAccess
 
 Public Class DataHelpersTests
     <Fact>
-    Public Sub FormatValueQuotesStringsAndWritesIntegers()
+    Public Sub FormatValueQuotesStringsAndWritesNumbersAndDates()
         Assert.Equal("'O''Brien''s'", DataHelpers.FormatValue("O'Brien's", False))
         Assert.Equal("1", DataHelpers.FormatValue(1, False))
+        Assert.Equal("5", DataHelpers.FormatValue(5L, False))
+        Assert.Equal("#12/25/2020#", DataHelpers.FormatValue(New Date(2020, 12, 25), False))
     End Sub
 
     <Fact>

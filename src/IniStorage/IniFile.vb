@@ -66,7 +66,7 @@ Friend Class IniFile
         buffer = New String(ChrW(0), 32767)
         Dim length As Integer = GetPrivateProfileSection(section, buffer, buffer.Length, filePath)
         If length > 0 Then
-            buffer = buffer.Substring(0, length - 2).TrimEnd
+            buffer = buffer.Substring(0, length - 1).TrimEnd
             ' Splitting on both NUL and '=' gives one flat array alternating key and value, for
             ' example "a=1","b=2" becomes {"a","1","b","2"}; a value containing '=' adds more
             ' items.
@@ -81,7 +81,7 @@ Friend Class IniFile
         buffer = New String(ChrW(0), 32767)
         length = GetPrivateProfileSectionNames(buffer, buffer.Length, filePath)
         If length > 0 Then
-            buffer = buffer.Substring(0, length - 2).TrimEnd
+            buffer = buffer.Substring(0, length - 1).TrimEnd
             names = buffer.Split(ChrW(0))
         End If
         Return names

@@ -42,7 +42,7 @@ Module DataHelpers
                         x = "'" & EscapeQuotes(o) & "'"
                 End Select
 
-            Case "Boolean", "Byte", "Int16", "Int64"
+            Case "Boolean", "Byte", "Short", "Long"
 
                 Select Case TipoBanco
                     Case "MySQL"
@@ -118,10 +118,10 @@ Module DataHelpers
                         Dim pos As Integer = InStr(1, o, "/", CompareMethod.Binary) - 1
 
 
-                        x_day = CInt(Mid(o, 1, pos))
+                        x_month = CInt(Mid(o, 1, pos))
 
                         Dim pos2 = InStr(pos + 2, o, "/", CompareMethod.Binary)
-                        x_month = CInt(Mid(o, pos2 - 2, 2))
+                        x_day = CInt(Mid(o, pos2 - 2, 2))
                         x_year = CInt(Mid(o, pos2 + 1, 4))
 
                         x_today = CDate(Format(CDate("01/01/" & x_year), "MM/dd/yyyy"))
