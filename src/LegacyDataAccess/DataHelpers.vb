@@ -25,62 +25,62 @@ Module DataHelpers
     End Sub
 
 
-    Public Function FormatValue(o As Object, Optional s As Boolean = False) As String
+    Public Function FormatValue(value As Object, Optional s As Boolean = False) As String
         ' Fixed at "Access", so only the Access branches below ever run.
         Const TipoBanco As String = "Access"
-        Dim x = ""
+        Dim result = ""
 
-        Select Case TypeName(o)
+        Select Case TypeName(value)
             Case "String"
 
                 Select Case TipoBanco
                     Case "MySQL"
-                        x = "'" & EscapeQuotes(o) & "'"
+                        result = "'" & EscapeQuotes(value) & "'"
                     Case "Access"
-                        x = "'" & EscapeQuotes(o) & "'"
+                        result = "'" & EscapeQuotes(value) & "'"
                     Case "SQL"
-                        x = "'" & EscapeQuotes(o) & "'"
+                        result = "'" & EscapeQuotes(value) & "'"
                 End Select
 
             Case "Boolean", "Byte", "Short", "Long"
 
                 Select Case TipoBanco
                     Case "MySQL"
-                        x = o
+                        result = value
                     Case "Access"
-                        x = o
+                        result = value
                     Case "SQL"
-                        x = o
+                        result = value
                 End Select
 
             Case "Double", "Single", "Decimal"
 
                 Select Case TipoBanco
                     Case "MySQL"
-                        x = RemoveFirstQuote(o)
+                        result = ReplaceFirstSemicolon(value)
                     Case "Access"
-                        x = RemoveFirstQuote(o)
+                        result = ReplaceFirstSemicolon(value)
                     Case "SQL"
-                        x = RemoveFirstQuote(o)
+                        result = ReplaceFirstSemicolon(value)
                 End Select
 
 
             Case "Date"
 
                 ' A date that fails the check is written as 01/01/1900 instead.
-                If Not IsValidDateString(CStr(o)) Then o = CDate("01/01/1900")
+                If Not IsValidDateString(CStr(value)) Then value = CDate("01/01/1900")
 
                 Select Case TipoBanco
                     Case "MySQL"
-                        x = "'" & Format(CDate(o), "MM/dd/yyyy") & "'"
+                        result = "'" & Format(CDate(value), "MM/dd/yyyy") & "'"
                     Case "Access"
-                        If IsDBNull(o) Then
-                            x = "null"
+                        If IsDBNull(value) Then
+                            result = "null"
                         Else
-                            x = "#" & Format(CDate(o), "MM/dd/yyyy") & "#"
+                            result = "#" & Format(CDate(value), "MM/dd/yyyy") & "#"
                         End If
                     Case "SQL"
-                        x = "'" & Format(CDate(o), "yyyy-MM-dd") & "'"
+                        result = "'" & Format(CDate(value), "yyyy-MM-dd") & "'"
                 End Select
 
             Case "Integer"
@@ -88,44 +88,44 @@ Module DataHelpers
 
                 Select Case TipoBanco
                     Case "MySQL"
-                        x = CStr(CInt(o))
+                        result = CStr(value)
                     Case "Access"
-                        x = CStr(CInt(o))
+                        result = CStr(value)
                     Case "SQL"
-                        x = CStr(CInt(o))
+                        result = CStr(value)
                 End Select
 
         End Select
 
         ' Types not listed above, including DBNull and Nothing, produce "".
-        Return x
+        Return result
     End Function
 
-    Public Function IsValidDateString(o As String) As Boolean
+    Public Function IsValidDateString(value As String) As Boolean
         Dim x_year As Integer
         On Error GoTo Sair
         ' Text CDate cannot parse jumps to Sair and returns False.
-        o = Format(CDate(o), "MM/dd/yyyy")
+        value = Format(CDate(value), "MM/dd/yyyy")
 
-        If Len(o) > 7 Then
-            If Trim(o) <> "" Then
-                If IsDate(o) Then
+        If Len(value) > 7 Then
+            If Trim(value) <> "" Then
+                If IsDate(value) Then
                     ' Years before 1950 are rejected.
-                    If Year(CDate(o)) > 1949 Then
+                    If Year(CDate(value)) > 1949 Then
                         Dim x_day, x_month As Integer
-                        Dim x_today As Date, x_date As Date
+                        Dim x_januaryFirst As Date, x_februaryFirst As Date
 
-                        Dim pos As Integer = InStr(1, o, "/", CompareMethod.Binary) - 1
+                        Dim pos As Integer = InStr(1, value, "/", CompareMethod.Binary) - 1
 
 
-                        x_month = CInt(Mid(o, 1, pos))
+                        x_month = CInt(Mid(value, 1, pos))
 
-                        Dim pos2 = InStr(pos + 2, o, "/", CompareMethod.Binary)
-                        x_day = CInt(Mid(o, pos2 - 2, 2))
-                        x_year = CInt(Mid(o, pos2 + 1, 4))
+                        Dim pos2 = InStr(pos + 2, value, "/", CompareMethod.Binary)
+                        x_day = CInt(Mid(value, pos2 - 2, 2))
+                        x_year = CInt(Mid(value, pos2 + 1, 4))
 
-                        x_today = CDate(Format(CDate("01/01/" & x_year), "MM/dd/yyyy"))
-                        x_date = CDate(Format(CDate("02/01/" & x_year), "MM/dd/yyyy"))
+                        x_januaryFirst = CDate(Format(CDate("01/01/" & x_year), "MM/dd/yyyy"))
+                        x_februaryFirst = CDate(Format(CDate("02/01/" & x_year), "MM/dd/yyyy"))
 
                         If x_month > 0 And x_month < 13 Then
                             Select Case x_month
@@ -144,8 +144,8 @@ Module DataHelpers
                                     End If
 
                                 Case 2
-                                    Dim x_rt4 As Integer = CInt(DateDiff("d", x_today, x_date))
-                                    If x_rt4 = 364 Then
+                                    Dim x_days As Integer = CInt(DateDiff("d", x_januaryFirst, x_februaryFirst))
+                                    If x_days = 364 Then
                                         If x_day < 29 And x_day > 0 Then
                                             IsValidDateString = True
                                         Else
@@ -190,70 +190,67 @@ Sair:
         Return False
     End Function
 
-    Public Function RemoveFirstQuote(o As Object) As String
-        Dim x As String
-        Dim p As Integer
+    Public Function ReplaceFirstSemicolon(value As Object) As String
+        Dim text As String
+        Dim position As Integer
 
-        x = "" & o
+        text = "" & value
 
         ' Replaces only the first ';' with '$'. "1;5" becomes "1$5".
-        p = InStr(x, ";", CompareMethod.Binary)
+        position = InStr(text, ";", CompareMethod.Binary)
 
-        If p <> 0 Then
-            Mid(x, InStr(x, ";", CompareMethod.Binary), 1) = "$"
+        If position <> 0 Then
+            Mid(text, position, 1) = "$"
         End If
 
-        Return x
+        Return text
     End Function
 
-    Public Function EscapeQuotes(o As Object) As String
-        Dim s As String = ""
-        Dim x, p As Integer
-        Dim helpString As String
+    Public Function EscapeQuotes(value As Object) As String
+        Dim position, start As Integer
+        Dim text As String
 
         ' DBNull gives "", not the text NULL.
-        If IsDBNull(o) Then Return ""
+        If IsDBNull(value) Then Return ""
 
-        p = 1
-        helpString = CStr(o)
+        start = 1
+        text = CStr(value)
 
-        While p <= Len(helpString)
-            ' p = x + 2 steps past both quotes, so the inserted quote is not found again.
+        While start <= Len(text)
+            ' start = position + 2 steps past both quotes, so the inserted quote is not found again.
             ' "O'Brien" becomes "O''Brien".
-            x = InStr(p, helpString, "'", CompareMethod.Binary)
-            If x Then
-                helpString = Left(helpString, x) & "'" & Right(helpString, Len(helpString) - x)
-                p = x + 2
+            position = InStr(start, text, "'", CompareMethod.Binary)
+            If position Then
+                text = Left(text, position) & "'" & Right(text, Len(text) - position)
+                start = position + 2
             Else
-                p = Len(helpString) + 1
+                start = Len(text) + 1
             End If
         End While
 
-        s = helpString
-
-        Return s
+        Return text
     End Function
 
     ''' <summary>
-    ''' s is 1-based. For "a$b$c", s = 3 gives "c" and s = 4 gives "".
+    ''' fieldNumber is 1-based. For "a$b$c", fieldNumber = 3 gives "c" and fieldNumber = 4 gives "".
     ''' </summary>
-    Public Function GetSplitField(o As String, s As Integer) As String
-        Dim x() As String
+    Public Function GetSplitField(text As String, fieldNumber As Integer) As String
+        Dim fields() As String
 
-        x = Split(o, "$")
+        fields = Split(text, "$")
 
-        If UBound(x) > 0 Then
+        If UBound(fields) > 0 Then
 
-            If s - 1 > UBound(x) Then ' Item Not Found
+            If fieldNumber - 1 > UBound(fields) Then ' Item Not Found
                 Return ""
             End If
 
-            Return x(s - 1)
+            Return fields(fieldNumber - 1)
         Else
-            ' Text with no '$' counts as a single field, returned only for s = 1 and only when it
-            ' is not blank.
-            If Trim(o) <> "" And s = 1 Then
-                Return o
+            ' Text with no '$' counts as a single field, returned only for fieldNumber = 1 and only
+            ' when it is not blank.
+            If Trim(text) <> "" And fieldNumber = 1 Then
+                Return text
             Else
                 Return ""
             End If
@@ -266,30 +263,30 @@ Sair:
     ''' Runs each ';'-separated part as its own statement over one shared connection. A ';' inside a
     ''' quoted literal also splits the text.
     ''' </summary>
-    Friend Sub ExecuteScript(o As String)
+    Friend Sub ExecuteScript(script As String)
         ' A failing statement is skipped and the rest still run, and no error reaches the caller.
         ' A trailing ';' yields an empty statement whose error is dropped the same way.
         On Error Resume Next
-        Dim v As SqlCommand
-        Dim statusCommands() As String = o.Split(";"c)
+        Dim command As SqlCommand
+        Dim statements() As String = script.Split(";"c)
         Dim i As Integer
-        For i = 0 To UBound(statusCommands)
+        For i = 0 To UBound(statements)
             ' The connection is opened once, on the first statement, and reused for the others.
-            If v Is Nothing Then
-                v = New SqlCommand(statusCommands(i), CreateConnection())
-                v.Connection.Open()
+            If command Is Nothing Then
+                command = New SqlCommand(statements(i), CreateConnection())
+                command.Connection.Open()
             End If
-            v.CommandText = statusCommands(i)
-            v.ExecuteNonQuery()
+            command.CommandText = statements(i)
+            command.ExecuteNonQuery()
         Next i
-        v.Connection.Close()
-        v.Connection.Dispose()
-        v.Connection = Nothing
-        v.Dispose()
-        v = Nothing
+        command.Connection.Close()
+        command.Connection.Dispose()
+        command.Connection = Nothing
+        command.Dispose()
+        command = Nothing
         ' Also clears the connection pools, so no pooled connection outlives the script.
         CloseConnections()
-        statusCommands = Nothing
+        statements = Nothing
         On Error GoTo 0
     End Sub
 
@@ -299,14 +296,14 @@ Sair:
     ''' Each call returns a new, unopened connection, which the caller must open and dispose. The
     ''' login is always db_user with the stored Password, whatever arguments are passed.
     ''' </summary>
-    Public Function CreateConnection(Optional o As String = "", Optional s As String = "", Optional x As Int32 = 300) As SqlConnection
+    Public Function CreateConnection(Optional userId As String = "", Optional userPassword As String = "", Optional timeout As Int32 = 300) As SqlConnection
         Dim connectionString As String = ""
 
-        o = "db_user"
+        userId = "db_user"
 
-        s = Password
+        userPassword = Password
 
-        connectionString = "Data Source=" + ServerAddress + ";Initial Catalog=SampleDb;User ID=" + o + ";Password=" + s + ";"
+        connectionString = "Data Source=" + ServerAddress + ";Initial Catalog=SampleDb;User ID=" + userId + ";Password=" + userPassword + ";"
 
         If PendingConnection Is Nothing Then
             PendingConnection = New SqlConnection
