@@ -43,7 +43,7 @@ Friend Class IniFile
         Optional defaultValue As String = "") As String
         Dim length As Integer
         ' Values longer than the 255-character buffer come back truncated.
-        Dim valueBuffer As String = New String(ChrW(0), 255)
+        Dim valueBuffer As String = New String(ControlChars.NullChar, 255)
         length = GetPrivateProfileString(section, key, defaultValue, valueBuffer, Len(valueBuffer), filePath)
         ' A key present with an empty value also yields defaultValue, since the API then copies
         ' zero characters.
@@ -63,14 +63,14 @@ Friend Class IniFile
         section As String) As String()
         ' With no entries the result is a single Nothing element, never an empty array.
         Dim entries(0) As String
-        buffer = New String(ChrW(0), 32767)
+        buffer = New String(ControlChars.NullChar, 32767)
         Dim length As Integer = GetPrivateProfileSection(section, buffer, buffer.Length, filePath)
         If length > 0 Then
             buffer = buffer.Substring(0, length - 1).TrimEnd
             ' Splitting on both NUL and '=' gives one flat array alternating key and value, for
             ' example "a=1","b=2" becomes {"a","1","b","2"}; a value containing '=' adds more
             ' items.
-            entries = buffer.Split(ChrW(0), "="c)
+            entries = buffer.Split(ControlChars.NullChar, "="c)
         End If
         Return entries
     End Function
@@ -78,11 +78,11 @@ Friend Class IniFile
     Public Function ReadSectionNames(filePath As String) As String()
         Dim length As Integer
         Dim names(0) As String
-        buffer = New String(ChrW(0), 32767)
+        buffer = New String(ControlChars.NullChar, 32767)
         length = GetPrivateProfileSectionNames(buffer, buffer.Length, filePath)
         If length > 0 Then
             buffer = buffer.Substring(0, length - 1).TrimEnd
-            names = buffer.Split(ChrW(0))
+            names = buffer.Split(ControlChars.NullChar)
         End If
         Return names
     End Function
@@ -92,9 +92,9 @@ Friend Class IniFile
     ''' which assembly's folder is returned.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Public Shared Function GetCallingDirectory(Optional appendSuffix As Boolean = False) As String
+    Public Shared Function GetCallingDirectory(Optional appendSeparator As Boolean = False) As String
         Dim directory As String = Path.GetDirectoryName(Assembly.GetCallingAssembly.Location)
-        If appendSuffix Then directory &= StringDecoder.GetString(0)
+        If appendSeparator Then directory &= StringDecoder.GetString(0)
         Return directory
     End Function
 End Class
