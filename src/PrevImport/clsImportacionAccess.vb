@@ -181,12 +181,11 @@ Public Class clsImportacionAccess
     Private Function mfbRealizarActualizacionInterno() As Boolean
         Dim llbRes As Boolean
         Dim lsPath As String = AppDomain.CurrentDomain.BaseDirectory()
-        Dim loServidor As IniFile
+        Dim loIni As IniFile
         Dim lcNombre As String = ""
         Dim lcLogin As String = ""
-        Dim lln As Integer
-        ' Example: a base directory without a trailing separator gets one before the ini name is
-        ' appended.
+        Dim lnServidores As Integer
+        ' A base directory without a trailing separator gets one before the ini name is appended.
         lsPath = lsPath & IIf(lsPath.EndsWith(StringDecoder.GetString(0)), "", StringDecoder.GetString(0))
         lsPath = lsPath & StringDecoder.GetString(2104)
         msError = ""
@@ -194,9 +193,9 @@ Public Class clsImportacionAccess
         mbError = True
         llbRes = False
         Try
-            loServidor = New IniFile
-            lcNombre = loServidor.ReadValue(lsPath, StringDecoder.GetString(2134), StringDecoder.GetString(2156), "")
-            lcLogin = loServidor.ReadValue(lsPath, StringDecoder.GetString(2134), StringDecoder.GetString(2202), "")
+            loIni = New IniFile
+            lcNombre = loIni.ReadValue(lsPath, StringDecoder.GetString(2134), StringDecoder.GetString(2156), "")
+            lcLogin = loIni.ReadValue(lsPath, StringDecoder.GetString(2134), StringDecoder.GetString(2202), "")
             ' Both ini values are required. The early exit happens before
             ' ServerCatalog.Initialize, so no Clear or Terminate is needed on this path.
             If Trim(lcNombre) = "" Or Trim(lcLogin) = "" Then
@@ -208,7 +207,7 @@ Public Class clsImportacionAccess
             Else
                 ServerCatalog.Initialize()
                 ServerCatalog.Configure(lcLogin, lcNombre, StringDecoder.GetString(2510))
-                If ServerCatalog.LoadServers(ServerCatalog.ServerType.SQL_SERVER, lln, msError) Then
+                If ServerCatalog.LoadServers(ServerCatalog.ServerType.SQL_SERVER, lnServidores, msError) Then
                     ' The credentials must be set on DataHelpers before mfbActualizarEstructura
                     ' calls CreateConnection.
                     DataHelpers.UserName = ServerCatalog.GetUserName(StringDecoder.GetString(2572))
@@ -282,11 +281,11 @@ Public Class clsImportacionAccess
         ' As a side effect, DataHelpers.ServerAddress is overwritten with the ini value, even when
         ' that value is blank.
         Dim llbRes As Boolean = False
-        Dim loServidor As IniFile
+        Dim loIni As IniFile
         Try
             If File.Exists(lsPath) Then
-                loServidor = New IniFile
-                DataHelpers.ServerAddress = loServidor.ReadValue(lsPath, StringDecoder.GetString(2134), StringDecoder.GetString(2692), "")
+                loIni = New IniFile
+                DataHelpers.ServerAddress = loIni.ReadValue(lsPath, StringDecoder.GetString(2134), StringDecoder.GetString(2692), "")
                 If Trim(DataHelpers.ServerAddress) <> "" Then
                     llbRes = True
                 Else
@@ -301,7 +300,7 @@ Public Class clsImportacionAccess
             msError = ex.Message
             mbError = True
         Finally
-            loServidor = Nothing
+            loIni = Nothing
         End Try
         Return llbRes
     End Function
